@@ -44,7 +44,7 @@ Public Class EbsTests
         Dim lines = {"echo a", "@echo on", "echo b", "@echo off", "echo c"}
         Dim out = Run(String.Join(vbLf, lines) & vbLf)
         Assert.Equal("a" & vbLf & "ebs: " & dir & " ! echo b" & vbLf & "b" & vbLf & "c" & vbLf, out)
-        Assert.Equal(lines.Select(Function(l) "BatRead # " & l), File.ReadAllLines(Path.Combine(dir, "ebs.log")))
+        Assert.Equal(lines.Select(Function(l) "BatRead # " & l), Log().Split(vbLf, StringSplitOptions.RemoveEmptyEntries))
     End Sub
 
     <Fact>
@@ -101,16 +101,17 @@ Public Class EbsTests
     Sub StartRunsProgramsWithArguments()
         Dim app = Path.Combine(Directory.CreateDirectory(Path.Combine(dir, "my app")).FullName, "x.sh")
         Dim got = Path.Combine(dir, "got.txt")
+        Dim made = Path.Combine(dir, "made.txt")
         File.WriteAllText(app, "#!/bin/sh" & vbLf & "echo ""$1"" > '" & got & "'" & vbLf)
         File.SetUnixFileMode(app, UnixFileMode.UserRead Or UnixFileMode.UserWrite Or UnixFileMode.UserExecute)
         Dim out = Run("start touch made.txt" & vbLf & "start """ & app & """ arg" & vbLf & "start nosuch" & vbLf & "start" & vbLf)
         Assert.Contains("Error: Cannot start process 'nosuch' (File not found) !", out)
         Assert.Contains("Start: no process name given", out)
         For i = 1 To 100
-            If File.Exists(Path.Combine(dir, "made.txt")) AndAlso File.Exists(got) AndAlso New FileInfo(got).Length > 0 Then Exit For
+            If File.Exists(made) AndAlso File.Exists(got) AndAlso New FileInfo(got).Length > 0 Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.True(File.Exists(Path.Combine(dir, "made.txt")))
+        Assert.True(File.Exists(made))
         Assert.Equal("arg" & vbLf, File.ReadAllText(got))
     End Sub
 
