@@ -31,11 +31,12 @@ Module Module1
                     RL = SR.ReadLine
                     Write("BatRead # " & RL, False)
                     ' A line starting with "@" is never echoed, even when echo is on.
-                    If RL.Substring(0, 1) <> "@" AndAlso reecho Then
+                    If Left(RL, 1) <> "@" AndAlso reecho Then
                         Console.WriteLine("ebs: " & Environment.CurrentDirectory & " ! " & RL)
                     End If
                     RunCom(RL)
                 Loop
+                SR.Close()
             End If
         Catch ex As IndexOutOfRangeException
             ' Scripts and started processes can read the major version as %ebs%.
@@ -52,7 +53,8 @@ Module Module1
                 Dim cmd As String = Console.ReadLine
                 ' exit is recognised only at this prompt. A script line "exit" reaches RunCom and
                 ' is reported as an unknown command.
-                If cmd = "exit" Then
+                ' End of input (ReadLine gives Nothing) ends the session like exit.
+                If cmd = "exit" OrElse cmd Is Nothing Then
                     exitmode = True
                     exitcode = 0
                 ElseIf cmd = "@echo on" Then
@@ -60,7 +62,13 @@ Module Module1
                 ElseIf cmd = "@echo off" Then
                     reecho = False
                 Else
-                    RunCom(cmd)
+                    ' This loop runs inside a Catch, so the outer handler cannot see its failures.
+                    Try
+                        RunCom(cmd)
+                    Catch comex As Exception
+                        Write(comex.ToString, False)
+                        MsgBox(comex.ToString)
+                    End Try
                 End If
                 Console.Write(vbCrLf)
             Loop
@@ -98,10 +106,9 @@ Module Module1
             Dim vrnm As String = Mid(out, GetNthIndex(out, "%", 1) + 2, GetNthIndex(out, "%", 2) - GetNthIndex(out, "%", 1) - 1)
             Dim rsl As String = ""
             Try
-                ' An undefined variable gives Nothing as the replacement, so Regex.Replace throws
-                ' ArgumentNullException. The empty Catch then leaves rsl as "", and the whole
-                ' token becomes empty.
-                rsl = rsl & Text.RegularExpressions.Regex.Replace(out, "%" & vrnm & "%", Environment.GetEnvironmentVariable(vrnm))
+                ' The name is replaced as plain text. An undefined variable gives Nothing as the
+                ' replacement, which removes its %NAME% and keeps the rest of the token.
+                rsl = rsl & out.Replace("%" & vrnm & "%", Environment.GetEnvironmentVariable(vrnm))
             Catch ex As Exception
             End Try
             out = rsl
@@ -248,13 +255,14 @@ You can execute multiple commands by using & and && operators (they need to pe s
                             For i = 2 To arg.Length - 1
                                 temparg = temparg & arg(i) & " "
                             Next
-                            ' Joins a quoted path that contains spaces. For start "C:\My
+                            ' Unquotes a quoted path, which may contain spaces. For start "C:\My
                             ' App\a.exe" x, arg(1) becomes C:\My App\a.exe and the arguments
-                            ' become " x ". This expects the opening quote as the first character
-                            ' of arg(1).
-                            If GetNthIndex(arg(1) & " " & temparg, """", 1) >= 0 And GetNthIndex(arg(1) & " " & temparg, """", 2) > 0 Then
-                                arg(1) = arg(1).Substring(1) & " " & temparg.Substring(0, GetNthIndex(temparg, """", 1))
-                                temparg = temparg.Substring(GetNthIndex(temparg, """", 1) + 1)
+                            ' become " x ". Only an opening quote as the first character of arg(1)
+                            ' counts.
+                            If GetNthIndex(arg(1) & " " & temparg, """", 1) = 0 And GetNthIndex(arg(1) & " " & temparg, """", 2) > 0 Then
+                                temparg = arg(1) & " " & temparg
+                                arg(1) = temparg.Substring(1, GetNthIndex(temparg, """", 2) - 1)
+                                temparg = temparg.Substring(GetNthIndex(temparg, """", 2) + 1)
                             End If
                             Process.Start(arg(1), temparg)
                         Catch ex As IO.FileNotFoundException
@@ -303,7 +311,7 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         Try
                             For Each dirName In System.IO.Directory.GetDirectories(arg(1))
                                 Dim dslm As Date = System.IO.File.GetLastWriteTime(dirName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  hh:mm    <DIR>  "))
+                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm    <DIR>  "))
                                 ' Runs digits-7 times, so directories get extra padding only when
                                 ' the largest size has more than 7 digits. Nine digits add 2
                                 ' spaces.
@@ -315,7 +323,7 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         Catch ex As Exception
                             For Each dirName In System.IO.Directory.GetDirectories(Environment.CurrentDirectory)
                                 Dim dslm As Date = System.IO.File.GetLastWriteTime(dirName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  hh:mm    <DIR>  "))
+                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm    <DIR>  "))
                                 For i = 0 To flsize.ToString.Length - 8
                                     Console.Write(" ")
                                 Next i
@@ -326,7 +334,7 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         Try
                             For Each fileName In System.IO.Directory.GetFiles(arg(1))
                                 Dim dslm As Date = System.IO.File.GetLastWriteTime(fileName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  hh:mm  "))
+                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm  "))
                                 ' Runs width-len+1 times. At width 7, a size of 512 gets 5 spaces.
                                 For i = 0 To flsstr - FileLen(fileName).ToString.Length
                                     Console.Write(" ")
@@ -336,7 +344,7 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         Catch ex As Exception
                             For Each fileName In System.IO.Directory.GetFiles(Environment.CurrentDirectory)
                                 Dim dslm As Date = System.IO.File.GetLastWriteTime(fileName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  hh:mm  "))
+                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm  "))
                                 For i = 0 To flsstr - FileLen(fileName).ToString.Length
                                     Console.Write(" ")
                                 Next i

@@ -41,25 +41,26 @@ Public Class EbsTests
 
     <Fact>
     Sub ScriptRunsLinesInOrderAndEchoesThemAfterEchoOn()
-        Dim lines = {"echo a", "@echo on", "echo b", "@echo off", "echo c"}
+        Dim lines = {"echo a", "@echo on", "echo b", "@echo off", "", "echo c"}
         Dim out = Run(String.Join(vbLf, lines) & vbLf)
-        Assert.Equal("a" & vbLf & "ebs: " & dir & " ! echo b" & vbLf & "b" & vbLf & "c" & vbLf, out)
-        Assert.Equal(lines.Select(Function(l) "BatRead # " & l), Log().Split(vbLf, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Equal("a" & vbLf & "ebs: " & dir & " ! echo b" & vbLf & "b" & vbLf & "Unknown command: " & vbLf & "c" & vbLf, out)
+        Assert.Equal(lines.Select(Function(l) "BatRead # " & l), Log().Split(vbLf).Where(Function(l) l.StartsWith("BatRead # ")))
     End Sub
 
     <Fact>
-    Sub PromptRunsInputUntilExit()
+    Sub PromptRunsInputUntilExitOrEndOfInput()
         Dim out = Run(Nothing, "echo %ebs%" & vbLf & "exit" & vbLf & "x")
         Assert.Contains("ebs: " & dir & " ! 0" & vbLf, out)
         Assert.Contains("EBS ended with status 0", out)
+        Assert.EndsWith("hi" & vbLf & vbLf & "ebs: " & dir & " ! " & vbLf & "EBS ended with status 0" & vbLf, Run(Nothing, "echo hi"))
         Assert.Matches("=== Extended Batch Script \(EBS\) interpreter v0\.0\.2504-batreader_debug_unstable_2504-2141 \[.+\] ===", Log())
     End Sub
 
     <Fact>
     Sub EchoJoinsWordsAndExpandsVariables()
-        Dim vars As New Dictionary(Of String, String) From {{"EBS_A", "hi"}, {"EBS_B", "yo"}}
-        Dim out = Run("echo x %EBS_A% \n %EBS_A%%EBS_B% a%EBS_NOSUCH%b end", vars:=vars)
-        Assert.Equal("x hi " & vbLf & "hiyo  end" & vbLf, out)
+        Dim vars As New Dictionary(Of String, String) From {{"EBS_A", "hi"}, {"EBS_B", "yo"}, {"EBS(C)", "p"}}
+        Dim out = Run("echo x %EBS_A% \n %EBS_A%%EBS_B% a%EBS_NOSUCH%b %EBS(C)% end", vars:=vars)
+        Assert.Equal("x hi " & vbLf & "hiyo ab p end" & vbLf, out)
     End Sub
 
     <Fact>
@@ -101,17 +102,17 @@ Public Class EbsTests
     Sub StartRunsProgramsWithArguments()
         Dim app = Path.Combine(Directory.CreateDirectory(Path.Combine(dir, "my app")).FullName, "x.sh")
         Dim got = Path.Combine(dir, "got.txt")
-        Dim made = Path.Combine(dir, "made.txt")
+        Dim made = {Path.Combine(dir, "made.txt"), Path.Combine(dir, "made2.txt")}
         File.WriteAllText(app, "#!/bin/sh" & vbLf & "echo ""$1"" > '" & got & "'" & vbLf)
         File.SetUnixFileMode(app, UnixFileMode.UserRead Or UnixFileMode.UserWrite Or UnixFileMode.UserExecute)
-        Dim out = Run("start touch made.txt" & vbLf & "start """ & app & """ arg" & vbLf & "start nosuch" & vbLf & "start" & vbLf)
+        Dim out = Run("start touch ""made.txt""" & vbLf & "start ""touch"" made2.txt" & vbLf & "start """ & app & """ arg" & vbLf & "start nosuch" & vbLf & "start" & vbLf)
         Assert.Contains("Error: Cannot start process 'nosuch' (File not found) !", out)
         Assert.Contains("Start: no process name given", out)
         For i = 1 To 100
-            If File.Exists(made) AndAlso File.Exists(got) AndAlso New FileInfo(got).Length > 0 Then Exit For
+            If made.All(AddressOf File.Exists) AndAlso File.Exists(got) AndAlso New FileInfo(got).Length > 0 Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.True(File.Exists(made))
+        Assert.All(made, Sub(f) Assert.True(File.Exists(f)))
         Assert.Equal("arg" & vbLf, File.ReadAllText(got))
     End Sub
 
