@@ -3,7 +3,7 @@ Module Module1
     ''' <summary>
     ''' This is the log file that Write appends to.
     ''' </summary>
-    Public tmpf As String = temp & "\ebs.log"
+    Public logFile As String = temp & "\ebs.log"
     Public major As Integer = 0
     Public minor As Integer = 0
     Public build As Integer = 2504
@@ -86,7 +86,7 @@ Module Module1
         Dim sWrite As IO.StreamWriter
         ' The log is opened in append mode and closed on every call, so entries from all runs
         ' build up in one file.
-        sWrite = My.Computer.FileSystem.OpenTextFileWriter(tmpf, True)
+        sWrite = My.Computer.FileSystem.OpenTextFileWriter(logFile, True)
         sWrite.WriteLine(text)
         sWrite.Close()
         If writeToConsole Then
@@ -94,24 +94,24 @@ Module Module1
         End If
     End Sub
 
-    Public Function SearchForVar(ByVal tts As String)
+    Public Function SearchForVar(ByVal token As String)
         ' "X" means no expansion is in progress. RunCom resets it after each token, and recursive
         ' calls keep working on the stored value.
         If out = "X" Then
-            out = tts
+            out = token
         End If
         If GetNthIndex(out, "%", 1) >= 0 And GetNthIndex(out, "%", 2) >= 0 Then
             ' Mid is 1-based and GetNthIndex is 0-based, so +2 starts just after the first %. For
             ' "%PATH%x", the % signs are at 0 and 5, giving Mid(out, 2, 4) = "PATH".
-            Dim vrnm As String = Mid(out, GetNthIndex(out, "%", 1) + 2, GetNthIndex(out, "%", 2) - GetNthIndex(out, "%", 1) - 1)
-            Dim rsl As String = ""
+            Dim varName As String = Mid(out, GetNthIndex(out, "%", 1) + 2, GetNthIndex(out, "%", 2) - GetNthIndex(out, "%", 1) - 1)
+            Dim result As String = ""
             Try
                 ' The name is replaced as plain text. An undefined variable gives Nothing as the
                 ' replacement, which removes its %NAME% and keeps the rest of the token.
-                rsl = rsl & out.Replace("%" & vrnm & "%", Environment.GetEnvironmentVariable(vrnm))
+                result = result & out.Replace("%" & varName & "%", Environment.GetEnvironmentVariable(varName))
             Catch ex As Exception
             End Try
-            out = rsl
+            out = result
             ' This recurses until fewer than two % remain, so several variables in one token are
             ' replaced one pair at a time.
             SearchForVar(out)
@@ -286,45 +286,45 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         Console.ForegroundColor = ConsoleColor.Cyan
                         ' Finds the largest file size first, so the size column can be
                         ' right-aligned.
-                        Dim flsize As Long = 0
-                        Dim flsstr As Integer
+                        Dim maxSize As Long = 0
+                        Dim sizeWidth As Integer
 
                         Try
                             For Each fl In System.IO.Directory.GetFiles(arg(1))
-                                If flsize < FileLen(fl) Then
-                                    flsize = FileLen(fl)
+                                If maxSize < FileLen(fl) Then
+                                    maxSize = FileLen(fl)
                                 End If
                             Next fl
                         Catch ex As Exception
                             For Each fl In System.IO.Directory.GetFiles(Environment.CurrentDirectory)
-                                If flsize < FileLen(fl) Then
-                                    flsize = FileLen(fl)
+                                If maxSize < FileLen(fl) Then
+                                    maxSize = FileLen(fl)
                                 End If
                             Next fl
                         End Try
-                        flsstr = flsize.ToString.Length
+                        sizeWidth = maxSize.ToString.Length
                         ' Sets the column width to at least 7 digits. A largest size of 123456789
                         ' keeps width 9.
-                        If flsstr < 7 Then
-                            flsstr = flsstr + (7 - flsstr)
+                        If sizeWidth < 7 Then
+                            sizeWidth = sizeWidth + (7 - sizeWidth)
                         End If
                         Try
                             For Each dirName In System.IO.Directory.GetDirectories(arg(1))
-                                Dim dslm As Date = System.IO.File.GetLastWriteTime(dirName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm    <DIR>  "))
+                                Dim lastWrite As Date = System.IO.File.GetLastWriteTime(dirName)
+                                Console.Write(lastWrite.ToString("dd.MM.yyyy  HH:mm    <DIR>  "))
                                 ' Runs digits-7 times, so directories get extra padding only when
                                 ' the largest size has more than 7 digits. Nine digits add 2
                                 ' spaces.
-                                For i = 0 To flsize.ToString.Length - 8
+                                For i = 0 To maxSize.ToString.Length - 8
                                     Console.Write(" ")
                                 Next i
                                 Console.WriteLine(System.IO.Path.GetFileName(dirName))
                             Next dirName
                         Catch ex As Exception
                             For Each dirName In System.IO.Directory.GetDirectories(Environment.CurrentDirectory)
-                                Dim dslm As Date = System.IO.File.GetLastWriteTime(dirName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm    <DIR>  "))
-                                For i = 0 To flsize.ToString.Length - 8
+                                Dim lastWrite As Date = System.IO.File.GetLastWriteTime(dirName)
+                                Console.Write(lastWrite.ToString("dd.MM.yyyy  HH:mm    <DIR>  "))
+                                For i = 0 To maxSize.ToString.Length - 8
                                     Console.Write(" ")
                                 Next i
                                 Console.WriteLine(System.IO.Path.GetFileName(dirName))
@@ -333,19 +333,19 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         Console.ResetColor()
                         Try
                             For Each fileName In System.IO.Directory.GetFiles(arg(1))
-                                Dim dslm As Date = System.IO.File.GetLastWriteTime(fileName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm  "))
+                                Dim lastWrite As Date = System.IO.File.GetLastWriteTime(fileName)
+                                Console.Write(lastWrite.ToString("dd.MM.yyyy  HH:mm  "))
                                 ' Runs width-len+1 times. At width 7, a size of 512 gets 5 spaces.
-                                For i = 0 To flsstr - FileLen(fileName).ToString.Length
+                                For i = 0 To sizeWidth - FileLen(fileName).ToString.Length
                                     Console.Write(" ")
                                 Next i
                                 Console.WriteLine(FileLen(fileName) & " " & System.IO.Path.GetFileName(fileName))
                             Next fileName
                         Catch ex As Exception
                             For Each fileName In System.IO.Directory.GetFiles(Environment.CurrentDirectory)
-                                Dim dslm As Date = System.IO.File.GetLastWriteTime(fileName)
-                                Console.Write(dslm.ToString("dd.MM.yyyy  HH:mm  "))
-                                For i = 0 To flsstr - FileLen(fileName).ToString.Length
+                                Dim lastWrite As Date = System.IO.File.GetLastWriteTime(fileName)
+                                Console.Write(lastWrite.ToString("dd.MM.yyyy  HH:mm  "))
+                                For i = 0 To sizeWidth - FileLen(fileName).ToString.Length
                                     Console.Write(" ")
                                 Next i
                                 Console.WriteLine(FileLen(fileName) & " " & System.IO.Path.GetFileName(fileName))
