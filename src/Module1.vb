@@ -13,11 +13,9 @@ Module Module1
     Dim comname As String() = {"echo", "help", "cd", "ls", "start", "dir"}
     Dim out As String = "X"
     Dim reecho As Boolean = False
-    Public Function GetFullVersion()
-        Dim ver As String
+    Public Function GetFullVersion() As String
         ' With the values above, this gives "v0.0.2504-batreader_debug_unstable_2504-2141".
-        ver = "v" & major & "." & minor & "." & build & "-" & debug
-        Return ver
+        Return "v" & major & "." & minor & "." & build & "-" & debug
     End Function
     Sub Main()
         Try
@@ -94,7 +92,7 @@ Module Module1
         End If
     End Sub
 
-    Public Function SearchForVar(ByVal token As String)
+    Public Function SearchForVar(ByVal token As String) As String
         ' "X" means no expansion is in progress. RunCom resets it after each token, and recursive
         ' calls keep working on the stored value.
         If out = "X" Then
@@ -108,7 +106,7 @@ Module Module1
             Try
                 ' The name is replaced as plain text. An undefined variable gives Nothing as the
                 ' replacement, which removes its %NAME% and keeps the rest of the token.
-                result = result & out.Replace("%" & varName & "%", Environment.GetEnvironmentVariable(varName))
+                result = out.Replace("%" & varName & "%", Environment.GetEnvironmentVariable(varName))
             Catch ex As Exception
             End Try
             out = result
@@ -155,7 +153,7 @@ Module Module1
                 Next
                 ' The left part is rebuilt and run again through RunCom, so its tokens are
                 ' expanded a second time. Further operators on the right are handled by the
-                ' recursive call at 133 or 149.
+                ' recursive calls below.
                 RunCom(temparg)
                 If arg.Length > Array.IndexOf(arg, "&") Then
                     temparg = ""
@@ -306,7 +304,7 @@ You can execute multiple commands by using & and && operators (they need to pe s
                         ' Sets the column width to at least 7 digits. A largest size of 123456789
                         ' keeps width 9.
                         If sizeWidth < 7 Then
-                            sizeWidth = sizeWidth + (7 - sizeWidth)
+                            sizeWidth = 7
                         End If
                         Try
                             For Each dirName In System.IO.Directory.GetDirectories(arg(1))
